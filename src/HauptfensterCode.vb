@@ -138,10 +138,10 @@ Partial Public Class Hauptfenster
     Private TransKlickX, TransKlickY As Double
 
     ''' <summary>
-    ''' Starts as the path of the documents folder. Until a file is opened, GetDirectoryName gives
-    ''' the folder above it as the first folder of the dialogs.
+    ''' Starts as the file Kacheln.xml in the documents folder, so Speichern writes there and the
+    ''' dialogs open in the documents folder until a file is opened.
     ''' </summary>
-    Private LwPfadDatei As String = My.Computer.FileSystem.SpecialDirectories.MyDocuments                    'Speicherort
+    Private LwPfadDatei As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "Kacheln.xml") 'Speicherort
     Private StatusDatei As String                                                                           'Anwendungsstatus
 
     ''' <summary>Kacheln an der Leinwand einsetzen</summary>
@@ -351,6 +351,9 @@ Partial Public Class Hauptfenster
 
             Case Input.Key.B
                 MnDateiBeenden(Nothing, Nothing)
+
+            Case Input.Key.X
+                ButtonLöschen_Klick(Nothing, Nothing)
 
             Case Input.Key.NumPad8             'Zur Vorgängerkachel drehen
                 If Mausinhalt >= 0 Then
@@ -1755,6 +1758,7 @@ Partial Public Class Hauptfenster
                 Throw New Exception("Die KachelListe enthält keine Kacheln!")
             End If
 
+            Zei.Children.Clear()          'Kachel-Elemente löschen
             For i As Integer = 0 To KachelListe.Count - 1
                 Dim Kache As Kachel = KachelListe(i)
                 KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
@@ -1836,6 +1840,7 @@ Partial Public Class Hauptfenster
         Finally
             ' Runs after success and after an error; lines read before a failing one stay in
             ' KachelListe.
+            Zei.Children.Clear()          'Kachel-Elemente löschen
             For i As Integer = 0 To KachelListe.Count - 1
                 Dim Kache As Kachel = KachelListe(i)
                 KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
@@ -1933,9 +1938,9 @@ Partial Public Class Hauptfenster
                 writer.WriteStartElement("rect")                  'Hintergrundfarbe setzen
                 writer.WriteAttributeString("Name", "Hintergrundfarbe")    'Element addieren rect
                 writer.WriteAttributeString("x", BildLi.ToString("0.##", CI))    'linke (west) Bildbegrenzung erstellen
-                writer.WriteAttributeString("y", (-BildOb).ToString("0.##", CI))
+                writer.WriteAttributeString("y", BildOb.ToString("0.##", CI))
                 writer.WriteAttributeString("width", (BildRe - BildLi).ToString("0.##", CI))
-                writer.WriteAttributeString("height", (BildOb - BildUn).ToString("0.##", CI))
+                writer.WriteAttributeString("height", (BildUn - BildOb).ToString("0.##", CI))
                 writer.WriteAttributeString("fill", Colwindow)
                 writer.WriteEndElement()                          'Element beenden
 
@@ -2155,7 +2160,7 @@ Partial Public Class Hauptfenster
         ' CStr in the current culture, the same culture Double.TryParse uses to read it back. X is
         ' the text before the first space and Y the text after it.
         Dim Drehpunkt As String = InputBox("Bitte den Drehpunkt eingeben. Format:" & vbCrLf &
-                                            "X-Koordinate [Leerzeichen] Y-Koordinate", "Drehen 30°", CStr((BLi + BRe) / 2) & " " & CStr((BOb + BUn) / 2))
+                                            "X-Koordinate [Leerzeichen] Y-Koordinate", "Drehen 90°", CStr((BLi + BRe) / 2) & " " & CStr((BOb + BUn) / 2))
         If Drehpunkt = "" Then
             Exit Sub
         Else
