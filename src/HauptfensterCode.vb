@@ -994,7 +994,7 @@ Partial Public Class Hauptfenster
             If Not Me.ZeiLinks.Children.Contains(SchwebekachelLi) = True Then
                 Me.ZeiLinks.Children.Add(SchwebekachelLi)
             End If
-            Mausinhalt = yTest \ 60
+            Mausinhalt = Int(yTest) \ 60
             ' 68 lies midway between the column centres 35 and 101. Clicks to the right of it pick
             ' from the second group, 12–23.
             If xLPosi > 68 Then
@@ -1082,7 +1082,7 @@ Partial Public Class Hauptfenster
             If Not Me.ZeiRechts.Children.Contains(SchwebekachelRe) = True Then
                 Me.ZeiRechts.Children.Add(SchwebekachelRe)
             End If
-            Mausinhalt = yTest \ 60
+            Mausinhalt = Int(yTest) \ 60
             If xLPosi > 68 Then
                 Mausinhalt += 12
             End If
@@ -1691,11 +1691,12 @@ Partial Public Class Hauptfenster
 
                 Dim yMitte As Double = Double.Parse(InputText)
                 neueKachel = New Kachel With {.lage = ilage, .xMitte = xMitte, .yMitte = yMitte}
-                ' lage must be 0 to 23 because KachelZeichnen indexes koor and Füllfarbfeld with
-                ' it.
-                KachelListe.Add(neueKachel)
                 'Kachel auf der Leinwand einzeichnen
                 KachelZeichnen(ilage, xMitte, yMitte, Zei)
+                ' lage must be 0 to 23 because KachelZeichnen indexes koor and Füllfarbfeld with
+                ' it. The tile is listed only after it was drawn, so a rejected input leaves list
+                ' and canvas as they were.
+                KachelListe.Add(neueKachel)
             Catch ex As Exception
                 MessageBox.Show("Fehler in der Eingabe" & vbCrLf & InputText & vbCrLf & ex.Message, "Eingabefehler", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
@@ -1793,44 +1794,45 @@ Partial Public Class Hauptfenster
         Dim iZeile As Integer = 0
         Try
             dateiname = Dateiwahl.FileName
-            Dim sr As New StreamReader(dateiname)
-            Do
-                zeil = sr.ReadLine       ' Zeile aus der Datei sr lesen
-                ' ReadLine returns Nothing at the end of the file.
-                If IsNothing(zeil) Then
-                    Exit Do
-                Else
-                    'Zeile splitten
-                    Dim stri() As String = Split(zeil, ",")
-                    '-----------------------------------
-                    'Daten filtern
-                    Dim Aussch As Integer = -1
-                    ' Empty fields are squeezed out in place: "3,,10.5,20" keeps 3, 10.5 and 20,
-                    ' and Aussch ends at 2, the last kept index.
-                    For ist As Integer = 0 To stri.Length - 1
-                        If stri(ist) <> "" Then
-                            Aussch += 1
-                            stri(Aussch) = stri(ist)
+            Using sr As New StreamReader(dateiname)
+                Do
+                    zeil = sr.ReadLine       ' Zeile aus der Datei sr lesen
+                    ' ReadLine returns Nothing at the end of the file.
+                    If IsNothing(zeil) Then
+                        Exit Do
+                    Else
+                        'Zeile splitten
+                        Dim stri() As String = Split(zeil, ",")
+                        '-----------------------------------
+                        'Daten filtern
+                        Dim Aussch As Integer = -1
+                        ' Empty fields are squeezed out in place: "3,,10.5,20" keeps 3, 10.5 and 20,
+                        ' and Aussch ends at 2, the last kept index.
+                        For ist As Integer = 0 To stri.Length - 1
+                            If stri(ist) <> "" Then
+                                Aussch += 1
+                                stri(Aussch) = stri(ist)
+                            End If
+                        Next
+
+                        ' Exactly three non-empty fields are required, and an empty line also fails
+                        ' here. iZeile counts the lines accepted so far, so the message gives the
+                        ' zero-based number of the failing line.
+                        If Aussch <> 2 Then
+                            Throw New Exception($"Zeile {iZeile}: Pro Zeile werden 3 durch Komma getrennte Argumente erwartet!")
                         End If
-                    Next
 
-                    ' Exactly three non-empty fields are required, and an empty line also fails
-                    ' here. iZeile counts the lines accepted so far, so the message gives the
-                    ' zero-based number of the failing line.
-                    If Aussch <> 2 Then
-                        Throw New Exception($"Zeile {iZeile}: Pro Zeile werden 3 durch Komma getrennte Argumente erwartet!")
+                        Dim neueKachel As Kachel
+                        ' Invariant culture with a decimal point, matching MnAusgebenCSV. A decimal
+                        ' comma would split the number into two fields.
+                        neueKachel.lage = Integer.Parse(stri(0), CI)
+                        neueKachel.xMitte = Double.Parse(stri(1), CI)
+                        neueKachel.yMitte = Double.Parse(stri(2), CI)
+                        KachelListe.Add(neueKachel)
+                        iZeile += 1
                     End If
-
-                    Dim neueKachel As Kachel
-                    ' Invariant culture with a decimal point, matching MnAusgebenCSV. A decimal
-                    ' comma would split the number into two fields.
-                    neueKachel.lage = Integer.Parse(stri(0), CI)
-                    neueKachel.xMitte = Double.Parse(stri(1), CI)
-                    neueKachel.yMitte = Double.Parse(stri(2), CI)
-                    KachelListe.Add(neueKachel)
-                    iZeile += 1
-                End If
-            Loop
+                Loop
+            End Using
 
             If iZeile = 0 Then
                 Throw New Exception($"{dateiname} enthält keine Kacheln!")
