@@ -1477,8 +1477,10 @@ Partial Public Class Hauptfenster
                             Select Case reader.Name
                                 Case "lage"
                                     ' lage comes from the attribute text by implicit conversion.
-                                    ' It must be 0 to 23 because it indexes koor and Füllfarbfeld.
+                                    ' It must be 0 to 23 because it indexes koor and Füllfarbfeld;
+                                    ' any other value is rejected before the tile is listed.
                                     lage = reader.Value
+                                    If lage < 0 Or lage > 23 Then Throw New Exception($"Kachel {iKachelListe}: Die Lage muss zwischen 0 und 23 liegen!")
                                 Case "xMitte"
                                     xKach = Double.Parse(reader.Value, CI)
                                 Case "yMitte"
@@ -1514,6 +1516,16 @@ Partial Public Class Hauptfenster
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
+            ' Tiles read before the error stay in KachelListe, as in MnEinfügenCSV. The canvas is
+            ' rebuilt from the list and the marker index returns to 0, so both agree again.
+            Zei.Children.Clear()          'Kachel-Elemente löschen
+            For i As Integer = 0 To KachelListe.Count - 1
+                Dim Kache As Kachel = KachelListe(i)
+                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
+            Next
+            iMarkierung = 0              'Index zurücksetzen
+            ToggleButtonMarkierung.IsChecked = False
+            ToggleButtonMagnet.IsChecked = False
         End Try
 
     End Sub
@@ -1697,6 +1709,12 @@ Partial Public Class Hauptfenster
                 ' it. The tile is listed only after it was drawn, so a rejected input leaves list
                 ' and canvas as they were.
                 KachelListe.Add(neueKachel)
+                ' A shown marker moves behind the new polygon, so the tile polygons stay the first
+                ' children in list order, as deleting by index needs.
+                If Zei.Children.Contains(Markierung) Then
+                    Zei.Children.Remove(Markierung)
+                    Zei.Children.Add(Markierung)
+                End If
             Catch ex As Exception
                 MessageBox.Show("Fehler in der Eingabe" & vbCrLf & InputText & vbCrLf & ex.Message, "Eingabefehler", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
@@ -1743,6 +1761,7 @@ Partial Public Class Hauptfenster
                             Select Case reader.Name
                                 Case "lage"
                                     lage = reader.Value
+                                    If lage < 0 Or lage > 23 Then Throw New Exception($"Kachel {iKachelListe}: Die Lage muss zwischen 0 und 23 liegen!")
                                 Case "xMitte"
                                     xKach = Double.Parse(reader.Value, CI)
                                 Case "yMitte"
@@ -1773,6 +1792,16 @@ Partial Public Class Hauptfenster
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
+            ' Tiles read before the error stay in KachelListe, as in MnEinfügenCSV. The canvas is
+            ' rebuilt from the list and the marker index returns to 0, so both agree again.
+            Zei.Children.Clear()          'Kachel-Elemente löschen
+            For i As Integer = 0 To KachelListe.Count - 1
+                Dim Kache As Kachel = KachelListe(i)
+                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
+            Next
+            iMarkierung = 0              'Index zurücksetzen
+            ToggleButtonMarkierung.IsChecked = False
+            ToggleButtonMagnet.IsChecked = False
         End Try
 
     End Sub
@@ -1792,6 +1821,7 @@ Partial Public Class Hauptfenster
 
         'CSV-Datei laden und Kacheln übertragen 
         Dim iZeile As Integer = 0
+        Dim Fehler As Boolean = False
         Try
             dateiname = Dateiwahl.FileName
             Using sr As New StreamReader(dateiname)
@@ -1826,6 +1856,7 @@ Partial Public Class Hauptfenster
                         ' Invariant culture with a decimal point, matching MnAusgebenCSV. A decimal
                         ' comma would split the number into two fields.
                         neueKachel.lage = Integer.Parse(stri(0), CI)
+                        If neueKachel.lage < 0 Or neueKachel.lage > 23 Then Throw New Exception($"Zeile {iZeile}: Die Lage muss zwischen 0 und 23 liegen!")
                         neueKachel.xMitte = Double.Parse(stri(1), CI)
                         neueKachel.yMitte = Double.Parse(stri(2), CI)
                         KachelListe.Add(neueKachel)
@@ -1838,10 +1869,11 @@ Partial Public Class Hauptfenster
                 Throw New Exception($"{dateiname} enthält keine Kacheln!")
             End If
         Catch ex As Exception
+            Fehler = True
             MessageBox.Show(ex.Message, "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
         Finally
             ' Runs after success and after an error; lines read before a failing one stay in
-            ' KachelListe.
+            ' KachelListe. Only a file read without error gets the success message.
             Zei.Children.Clear()          'Kachel-Elemente löschen
             For i As Integer = 0 To KachelListe.Count - 1
                 Dim Kache As Kachel = KachelListe(i)
@@ -1851,13 +1883,18 @@ Partial Public Class Hauptfenster
             ToggleButtonMarkierung.IsChecked = False
             ToggleButtonMagnet.IsChecked = False
             MnZoomAlles(Nothing, Nothing)
-            MessageBox.Show(String.Format("{0} Kacheln eingefügt!", iZeile), "CSV einfügen")
+            If Not Fehler Then MessageBox.Show(String.Format("{0} Kacheln eingefügt!", iZeile), "CSV einfügen")
         End Try
     End Sub
 
     '-----------------------------------------------
     ' SVG-Datei speichern
     Private Sub MnAusgebenSVG(sender As Object, e As RoutedEventArgs)
+        ' The bounds below start from the first tile, so an empty pattern is not exported.
+        If KachelListe.Count = 0 Then
+            MessageBox.Show("Es sind keine Kacheln vorhanden!", "SVG nicht ausgegeben")
+            Exit Sub
+        End If
         ' The default name and folder for the export come from LwPfadDatei.
         Dim dat As String = IO.Path.GetFileNameWithoutExtension(LwPfadDatei)
         Dim drt As String = IO.Path.GetDirectoryName(LwPfadDatei)
@@ -1892,8 +1929,8 @@ Partial Public Class Hauptfenster
 
             'Initialisiere die Bildgrenzen auf den Wert der ersten Kachel aus der Liste
             Dim Kachelposition As Kachel = KachelListe(0)
-            ' The bounds start from the first tile, so this export expects at least one tile in
-            ' the list.
+            ' The bounds start from the first tile; the check at the start of this handler
+            ' ensures there is one.
             BildLi = Kachelposition.xMitte
             BildRe = Kachelposition.xMitte
             BildUn = Kachelposition.yMitte
@@ -2160,14 +2197,15 @@ Partial Public Class Hauptfenster
 
         ' The proposed centre of rotation is the middle of the polygon bounds. It is written with
         ' CStr in the current culture, the same culture Double.TryParse uses to read it back. X is
-        ' the text before the first space and Y the text after it.
+        ' the text before the first space and Y the text after it. Without a space X is empty, and
+        ' the input is rejected as an X-Koordinate.
         Dim Drehpunkt As String = InputBox("Bitte den Drehpunkt eingeben. Format:" & vbCrLf &
                                             "X-Koordinate [Leerzeichen] Y-Koordinate", "Drehen 90°", CStr((BLi + BRe) / 2) & " " & CStr((BOb + BUn) / 2))
         If Drehpunkt = "" Then
             Exit Sub
         Else
             Dim xDrehp, yDrehp As Double
-            Dim BpKoord As Integer = InStr(Drehpunkt, " ")
+            Dim BpKoord As Integer = Math.Max(InStr(Drehpunkt, " "), 1)
             If Double.TryParse(Strings.Left(Drehpunkt, BpKoord - 1), xDrehp) = False Then
                 MessageBox.Show(Strings.Left(Drehpunkt, BpKoord - 1) & "kann nicht die X-Koordinate sein!", "Eingabefehler", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
@@ -2244,7 +2282,7 @@ Partial Public Class Hauptfenster
             Exit Sub
         Else
             Dim xDrehp, yDrehp As Double
-            Dim BpKoord As Integer = InStr(Drehpunkt, " ")
+            Dim BpKoord As Integer = Math.Max(InStr(Drehpunkt, " "), 1)
             If Double.TryParse(Strings.Left(Drehpunkt, BpKoord - 1), xDrehp) = False Then
                 MessageBox.Show(Strings.Left(Drehpunkt, BpKoord - 1) & "kann nicht die X-Koordinate sein!", "Eingabefehler", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
