@@ -47,7 +47,7 @@ Partial Public Class Hauptfenster
     Private t As Double = a / 8
 
     ''' <summary>Abmessungen für die Zeichnung der 24 Kachellagen in den Paletten</summary>
-    Private koor As Object = New Double()() {
+    Private koor As Double()() = {
         New Double() {0, -f, -b, -g, -c, -g, -c, 0, -d, h, -e, g, -b, g, 0, h, c, g, d, h, e, 0, c, 0, c, -g},
         New Double() {-k, -o, -k, -p, -l, -q, -k, q, -l, o, -k, r, m, s, m, q, l, q, n, -q, l, -p, k, -q, m, -o},
         New Double() {-o, -k, -s, -m, -o, m, -q, k, -q, n, t, n, p, k, q, m, o, -m, o, -l, p, -l, q, -k, -q, -l},
@@ -74,7 +74,7 @@ Partial Public Class Hauptfenster
         New Double() {k, -o, k, -p, l, -q, k, q, l, o, k, r, -m, s, -m, q, -l, q, -n, -q, -l, -p, -k, -q, -m, -o}}
 
     ''' <summary>Füllfarbfeld für die 24 Kachellagen</summary>
-    Private Füllfarbfeld As Object = New Color() {
+    Private Füllfarbfeld As Color() = {
         Color.FromRgb(255, 0, 0), Color.FromRgb(192, 64, 0), Color.FromRgb(128, 128, 0), Color.FromRgb(64, 192, 0),
         Color.FromRgb(0, 255, 0), Color.FromRgb(0, 192, 64), Color.FromRgb(0, 128, 128), Color.FromRgb(0, 64, 192),
         Color.FromRgb(0, 0, 255), Color.FromRgb(64, 0, 192), Color.FromRgb(128, 0, 128), Color.FromRgb(192, 0, 64),
