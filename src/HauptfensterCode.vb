@@ -1915,13 +1915,8 @@ Partial Public Class Hauptfenster
             'Neue SVG-Datei mit den Einstellungen anlegen
             Dim neu As String = smf.FileName
             'Farbdefinitionen
-            Dim ColText As String = $"rgb({SystemColors.ControlTextColor.R}, {SystemColors.ControlTextColor.G}, {SystemColors.ControlTextColor.B})"       'schwarz
-            Dim ColDark As String = $"rgb({SystemColors.ControlDarkColor.R}, {SystemColors.ControlDarkColor.G}, {SystemColors.ControlDarkColor.B})"           'grau kontrast
             Dim ColDarkDark As String = $"rgb({SystemColors.ControlDarkDarkColor.R}, {SystemColors.ControlDarkDarkColor.G}, {SystemColors.ControlDarkDarkColor.B})"           'grau kontrast
-            Dim ColActGrad As String = $"rgb({SystemColors.GradientActiveCaptionColor.R}, {SystemColors.GradientActiveCaptionColor.G}, {SystemColors.GradientActiveCaptionColor.B})"        'Farbverlauf
             Dim Colwindow As String = $"rgb({SystemColors.WindowColor.R}, {SystemColors.WindowColor.G}, {SystemColors.WindowColor.B})"
-
-            Dim ColInActGrad As String = $"rgb({SystemColors.GradientInactiveCaptionColor.R}, {SystemColors.GradientInactiveCaptionColor.G}, {SystemColors.GradientInactiveCaptionColor.B})"
 
             '----------------------------------------------------------------------------
             '                     Berechne die Bildgrenzen
@@ -2075,17 +2070,12 @@ Partial Public Class Hauptfenster
             '-------------------------------------------------------------------
             'Neue CSV-Datei anlegen
             Dim neu As String = smf.FileName
-            Dim lage As Integer
-            Dim xKach, yKach As Double
             'Kacheldaten schreiben
 
             Using sw As New StreamWriter(neu)
                 ' One line per tile, lage,xMitte,yMitte, with invariant decimal points so
                 ' MnEinfügenCSV can read the file back.
                 For i As Integer = 0 To KachelListe.Count - 1
-                    lage = KachelListe(i).lage
-                    xKach = KachelListe(i).xMitte
-                    yKach = KachelListe(i).yMitte
                     '-----------------------------------
                     sw.WriteLine($"{KachelListe(i).lage.ToString(CI)},{KachelListe(i).xMitte.ToString(CI)},{KachelListe(i).yMitte.ToString(CI)}")
                 Next
