@@ -772,29 +772,29 @@ Partial Public Class Hauptfenster
             PunktRe = Point.Multiply(Me.KlickpunktRe, TransformMatrix)
             Dim xLi As Double = Math.Min(PunktLi.X, PunktRe.X)
             Dim xRe As Double = Math.Max(PunktLi.X, PunktRe.X)
-            ' yOb takes the larger y and yUn the smaller. Because y grows downward, yUn is the
-            ' upper edge of the box.
-            Dim yOb As Double = Math.Max(PunktLi.Y, PunktRe.Y)
-            Dim yUn As Double = Math.Min(PunktLi.Y, PunktRe.Y)
+            ' Because y grows downward, yOb takes the smaller y, the upper edge of the box, and
+            ' yUn the larger.
+            Dim yOb As Double = Math.Min(PunktLi.Y, PunktRe.Y)
+            Dim yUn As Double = Math.Max(PunktLi.Y, PunktRe.Y)
 
             'Sichtbares Auswahlrechteck größer als Punkt ?
-            If (New Point(xLi, yUn) - New Point(xRe, yOb)).Length > 10 Then
+            If (New Point(xLi, yOb) - New Point(xRe, yUn)).Length > 10 Then
                 ' The test above measures the box diagonal in pattern units, so a drag of 10 or
                 ' less leaves the view unchanged. The smaller of the two ratios is used so the
                 ' whole box fits, and the other axis is centred. Example: canvas 800 × 600 with a
                 ' box from x 0 to 200 and y 0 to 100 gives XVerh = 4 and yVerh = 6, so the zoom is
                 ' 4, Offset_X = 0 and Offset_y = (600 − 400) / 2 = 100.
                 Dim XVerh As Double = Zei.ActualWidth / (xRe - xLi)
-                Dim yVerh As Double = Zei.ActualHeight / (yOb - yUn)
+                Dim yVerh As Double = Zei.ActualHeight / (yUn - yOb)
                 Dim ZoomFaktor, Offset_X, Offset_y As Double
                 If XVerh >= yVerh Then
                     ZoomFaktor = yVerh
-                    Offset_y = -ZoomFaktor * yUn
+                    Offset_y = -ZoomFaktor * yOb
                     Offset_X = (Zei.ActualWidth - ZoomFaktor * (xLi + xRe)) / 2
                 Else
                     ZoomFaktor = XVerh
                     Offset_X = -ZoomFaktor * xLi
-                    Offset_y = (Zei.ActualHeight - ZoomFaktor * (yUn + yOb)) / 2
+                    Offset_y = (Zei.ActualHeight - ZoomFaktor * (yOb + yUn)) / 2
                 End If
                 '----------------------------------------
                 '   Zoom-Fenster ausführen
@@ -877,7 +877,7 @@ Partial Public Class Hauptfenster
 
     Private Sub Zei_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Zei.SizeChanged
         Dim AltesAusmass, NeuesAusmass As Size
-        Dim Zoom, XVer, y As Double
+        Dim ZoomFaktor, xMove, yMove As Double
 
         AltesAusmass = e.PreviousSize
         NeuesAusmass = e.NewSize
@@ -886,20 +886,20 @@ Partial Public Class Hauptfenster
         If Zei.IsLoaded Then 'Nur nötig wenn die Größe durch das Fenster geändert wurde
             ' Skipped until the canvas is loaded, so the first layout pass does not shift the
             ' initial view.
-            Zoom = Transformer.Matrix.M11
-            XVer = Transformer.Matrix.OffsetX 'Zentrierten verschieben
-            y = Transformer.Matrix.OffsetY 'Zentrierten verschieben
+            ZoomFaktor = Transformer.Matrix.M11
+            xMove = Transformer.Matrix.OffsetX 'Zentrierten verschieben
+            yMove = Transformer.Matrix.OffsetY 'Zentrierten verschieben
             ' Half of the size change goes into the offset, keeping the pattern centred. Example:
             ' a canvas 200 pixels wider moves OffsetX by 100.
-            If e.WidthChanged Then XVer = XVer + (NeuesAusmass.Width - AltesAusmass.Width) / 2
-            If e.HeightChanged Then y = y + (NeuesAusmass.Height - AltesAusmass.Height) / 2
-            Transformer.Matrix = New Matrix With {.M11 = Zoom, .M22 = Zoom, .OffsetX = XVer, .OffsetY = y}
+            If e.WidthChanged Then xMove = xMove + (NeuesAusmass.Width - AltesAusmass.Width) / 2
+            If e.HeightChanged Then yMove = yMove + (NeuesAusmass.Height - AltesAusmass.Height) / 2
+            Transformer.Matrix = New Matrix With {.M11 = ZoomFaktor, .M22 = ZoomFaktor, .OffsetX = xMove, .OffsetY = yMove}
         End If
     End Sub
 
     Private Sub Zei_MouseWheel(sender As Object, e As Input.MouseWheelEventArgs) Handles Zei.MouseWheel
         Dim MPosi As Point
-        Dim xOld, xMove, yMove, Zoom, ZoomOld As Double
+        Dim xVerschieb, xMove, yMove, Vergrößerung, ZoomFaktor As Double
         ' The wheel zooms only while no right-button drag is running.
         If Maus = Aktion.Keine Then
             '===============================================
@@ -907,26 +907,26 @@ Partial Public Class Hauptfenster
             '===============================================
             MPosi = e.GetPosition(Zei)
             If e.Delta > 0 Then         'Zoom größer das gesamte Bild
-                Zoom = 1.2
-                xOld = -0.2
+                Vergrößerung = 1.2
+                xVerschieb = -0.2
             Else                        'Zoom kleiner das gesamte Bild
-                Zoom = 0.8
-                xOld = 0.2
+                Vergrößerung = 0.8
+                xVerschieb = 0.2
             End If
-            ZoomOld = Transformer.Matrix.M11
+            ZoomFaktor = Transformer.Matrix.M11
             xMove = Transformer.Matrix.OffsetX
             yMove = Transformer.Matrix.OffsetY
-            ZoomOld *= Zoom
-            xMove *= Zoom
-            yMove *= Zoom
-            ' Zoom about the cursor: new offset = offset · Zoom + P · (1 − Zoom), where xOld holds
-            ' 1 − Zoom (−0.2 or 0.2). The pattern point under the cursor stays in place. Example:
+            ZoomFaktor *= Vergrößerung
+            xMove *= Vergrößerung
+            yMove *= Vergrößerung
+            ' Zoom about the cursor: new offset = offset · Vergrößerung + P · (1 − Vergrößerung),
+            ' where xVerschieb holds 1 − Vergrößerung (−0.2 or 0.2). The pattern point under the cursor stays in place. Example:
             ' offset 0, zoom 1, cursor x = 100, wheel up: the offset becomes −20, and pattern x =
             ' 100 shows at 100 · 1.2 − 20 = 100.
-            xMove += MPosi.X * xOld
-            yMove += MPosi.Y * xOld
+            xMove += MPosi.X * xVerschieb
+            yMove += MPosi.Y * xVerschieb
 
-            Transformer.Matrix = New Matrix With {.M11 = ZoomOld, .M22 = ZoomOld,
+            Transformer.Matrix = New Matrix With {.M11 = ZoomFaktor, .M22 = ZoomFaktor,
                                                   .OffsetX = xMove, .OffsetY = yMove}
             '====================================================
             'Ende Zoom mit Mausrad
