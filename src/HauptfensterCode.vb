@@ -317,7 +317,7 @@ Partial Public Class Hauptfenster
         KachelpalettenNeuZeichnen()
     End Sub
 
-    Private Sub Hauptfenster_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.PreviewKeyDown
+    Private Sub Hauptfenster_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.PreviewKeyDown
         ' PreviewKeyDown on the window sees keys before any child control. Plain A, 1, S, B,
         ' Escape and the numeric keypad keys therefore act as shortcuts without a modifier.
         Select Case e.Key
@@ -2476,33 +2476,33 @@ Partial Public Class Hauptfenster
     '-----------------------------------------------
 
     Private Sub MnInfoHilfeOrientierung(sender As Object, e As RoutedEventArgs)
-        Dim Lieltext As String = "         Bild schieben -> Ziehen mit rechter Maustaste" & vbCrLf
-        Lieltext &= "Bild größer-kleiner -> Mausrad" & vbCrLf
-        Lieltext &= "        Zoom Fenster -> [Strg] + Ziehen mit rechter Maustaste" & vbCrLf
-        MessageBox.Show(Lieltext, "Orientierung im Bild")
+        Dim Infotext As String = "         Bild schieben -> Ziehen mit rechter Maustaste" & vbCrLf
+        Infotext &= "Bild größer-kleiner -> Mausrad" & vbCrLf
+        Infotext &= "        Zoom Fenster -> [Strg] + Ziehen mit rechter Maustaste" & vbCrLf
+        MessageBox.Show(Infotext, "Orientierung im Bild")
     End Sub
 
     Private Sub MnInfoHilfeBedienung(sender As Object, e As RoutedEventArgs)
-        Dim Lieltext As New StringBuilder
-        Lieltext.Append("Einstein-Kacheln verlegen").AppendLine()
-        Lieltext.Append("-------------------------").AppendLine()
-        Lieltext.AppendLine()
-        Lieltext.Append("Um eine Einstein-Kachel zu verlegen, wird sie in der Palette links ")
-        Lieltext.Append("angeklickt und auf der freien Fläche platziert.")
-        Lieltext.AppendLine()
-        Lieltext.Append("Mit einem Klick auf die Pfeile im Menu oder den Pfeiltasten im Nummernblock ")
-        Lieltext.Append("wird die Markierung ● auf eine andere Kachel verschoben. ")
-        Lieltext.Append("Eine markierte Kachel kann mit [X] gelöscht werden. ")
-        Lieltext.Append("Sind alle Markierung ausgeschaltet, lassen sich alle Kacheln auf einmal löschen.")
-        Lieltext.AppendLine()
-        Lieltext.Append("Beachte, daß eine markierte Kachel 'magnetisch' ist. Eine neue Kachel wird beim Ablegen ")
-        Lieltext.Append("an die 'magnetische' Kachel passgenau angelegt. ")
-        Lieltext.Append("Lege die neue Kachel deshalb nahe der Zielkachel ab und achte darauf, dass ihre Lage zur ")
-        Lieltext.Append("vorhandenen Kachel passt. Am besten gelingt alles über ausprobieren.")
-        Lieltext.AppendLine()
-        Lieltext.Append("Im Dateimenü kann das Muster gespeichert bzw. geladen werden. ")
-        Lieltext.Append("Fragen zum Programm beantwortet Computerclub Sytavan '90 e. V. über info@landario.de")
-        MessageBox.Show(Lieltext.ToString, "Bedienungsanleitung")
+        Dim Infotext As New StringBuilder
+        Infotext.Append("Einstein-Kacheln verlegen").AppendLine()
+        Infotext.Append("-------------------------").AppendLine()
+        Infotext.AppendLine()
+        Infotext.Append("Um eine Einstein-Kachel zu verlegen, wird sie in der Palette links ")
+        Infotext.Append("angeklickt und auf der freien Fläche platziert.")
+        Infotext.AppendLine()
+        Infotext.Append("Mit einem Klick auf die Pfeile im Menu oder den Pfeiltasten im Nummernblock ")
+        Infotext.Append("wird die Markierung ● auf eine andere Kachel verschoben. ")
+        Infotext.Append("Eine markierte Kachel kann mit [X] gelöscht werden. ")
+        Infotext.Append("Sind alle Markierung ausgeschaltet, lassen sich alle Kacheln auf einmal löschen.")
+        Infotext.AppendLine()
+        Infotext.Append("Beachte, daß eine markierte Kachel 'magnetisch' ist. Eine neue Kachel wird beim Ablegen ")
+        Infotext.Append("an die 'magnetische' Kachel passgenau angelegt. ")
+        Infotext.Append("Lege die neue Kachel deshalb nahe der Zielkachel ab und achte darauf, dass ihre Lage zur ")
+        Infotext.Append("vorhandenen Kachel passt. Am besten gelingt alles über ausprobieren.")
+        Infotext.AppendLine()
+        Infotext.Append("Im Dateimenü kann das Muster gespeichert bzw. geladen werden. ")
+        Infotext.Append("Fragen zum Programm beantwortet Computerclub Sytavan '90 e. V. über info@landario.de")
+        MessageBox.Show(Infotext.ToString, "Bedienungsanleitung")
     End Sub
 
     Private Sub MnInfoBildgrenzen(sender As Object, e As RoutedEventArgs)
@@ -2513,39 +2513,39 @@ Partial Public Class Hauptfenster
         If KachelListe.Count > 0 Then
             BildgrenzenBerechnen(BildLi, BildRe, BildOb, BildUn)
             'Ausgabe
-            Dim Lieltext As New StringBuilder
-            Lieltext.AppendLine("Links")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bildgrenze Links = {BildLi}")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Rechts")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bildgrenze Rechts = {BildRe}")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Oben")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bildgrenze Oben = {BildOb}")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Unten")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bildgrenze Unten = {BildUn}")
+            Dim Infotext As New StringBuilder
+            Infotext.AppendLine("Links")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bildgrenze Links = {BildLi}")
+            Infotext.AppendLine()
+            Infotext.AppendLine("Rechts")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bildgrenze Rechts = {BildRe}")
+            Infotext.AppendLine()
+            Infotext.AppendLine("Oben")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bildgrenze Oben = {BildOb}")
+            Infotext.AppendLine()
+            Infotext.AppendLine("Unten")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bildgrenze Unten = {BildUn}")
             '--------------------------------------------
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Bildbreite")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bildbreite = {BildRe - BildLi}")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Bildhöhe")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Bilhöhe = {BildUn - BildOb}")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Bildmitte")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"BilMitte X = {(BildRe + BildLi) / 2}")
-            Lieltext.AppendLine($"BilMitte Y = {(BildUn + BildOb) / 2}")
-            Lieltext.AppendLine()
+            Infotext.AppendLine()
+            Infotext.AppendLine("Bildbreite")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bildbreite = {BildRe - BildLi}")
+            Infotext.AppendLine()
+            Infotext.AppendLine("Bildhöhe")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Bilhöhe = {BildUn - BildOb}")
+            Infotext.AppendLine()
+            Infotext.AppendLine("Bildmitte")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"BilMitte X = {(BildRe + BildLi) / 2}")
+            Infotext.AppendLine($"BilMitte Y = {(BildUn + BildOb) / 2}")
+            Infotext.AppendLine()
 
-            MessageBox.Show(Lieltext.ToString(), "Bildgrenzen")
+            MessageBox.Show(Infotext.ToString(), "Bildgrenzen")
             InfoTextBox.Content = "Bildgrenzen berechnet"
         Else
             InfoTextBox.Content = "Berechnung nicht möglich, es sind keine Kacheln vorhanden!"
@@ -2619,7 +2619,7 @@ Partial Public Class Hauptfenster
             'Quadrat des Abstandes
             Dim Dsquare As Double = MidexMinimum * MidexMinimum + MideyMinimum * MideyMinimum
             'Merke den Index der mittigsten Kachel (über das Quadrat des Abstandes)
-            Dim minVector As Double = Dsquare
+            Dim DsquareMinimum As Double = Dsquare
             Dim mittig As New List(Of Integer)
             mittig.Add(0)
 
@@ -2630,66 +2630,66 @@ Partial Public Class Hauptfenster
 
                 'Ermittle das Quadrat des Abstandes von der Kachel zum Mittelpunkt 
                 Dsquare = midissx * midissx + midissy * midissy
-                If minVector > Dsquare Then
-                    minVector = Dsquare
+                If DsquareMinimum > Dsquare Then
+                    DsquareMinimum = Dsquare
                     mittig.Clear()
                     mittig.Add(i)
-                ElseIf minVector = Dsquare Then
+                ElseIf DsquareMinimum = Dsquare Then
                     mittig.Add(i)
                 End If
             Next
 
             'Ausgabe
-            Dim Lieltext As New StringBuilder
-            Lieltext.AppendLine("Links")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"X-Koordinate = {xLi}")
-            Lieltext.Append(CStr(IIf(xLiIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
+            Dim Infotext As New StringBuilder
+            Infotext.AppendLine("Links")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"X-Koordinate = {xLi}")
+            Infotext.Append(CStr(IIf(xLiIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
             For Each ist As Integer In xLiIdx
-                Lieltext.Append(" ")
-                Lieltext.Append(ist)
+                Infotext.Append(" ")
+                Infotext.Append(ist)
             Next
-            Lieltext.AppendLine()
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Rechts")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"X-Koordinate = {xRe}")
-            Lieltext.Append(CStr(IIf(xReIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
+            Infotext.AppendLine()
+            Infotext.AppendLine()
+            Infotext.AppendLine("Rechts")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"X-Koordinate = {xRe}")
+            Infotext.Append(CStr(IIf(xReIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
             For Each ist As Integer In xReIdx
-                Lieltext.Append(" ")
-                Lieltext.Append(ist)
+                Infotext.Append(" ")
+                Infotext.Append(ist)
             Next
-            Lieltext.AppendLine()
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Oben")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Y-Koordinate = {yOb}")
-            Lieltext.Append(CStr(IIf(yObIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
+            Infotext.AppendLine()
+            Infotext.AppendLine()
+            Infotext.AppendLine("Oben")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Y-Koordinate = {yOb}")
+            Infotext.Append(CStr(IIf(yObIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
             For Each ist As Integer In yObIdx
-                Lieltext.Append(" ")
-                Lieltext.Append(ist)
+                Infotext.Append(" ")
+                Infotext.Append(ist)
             Next
-            Lieltext.AppendLine()
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Unten")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.AppendLine($"Y-Koordinate = {yUn}")
-            Lieltext.Append(CStr(IIf(yUnIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
+            Infotext.AppendLine()
+            Infotext.AppendLine()
+            Infotext.AppendLine("Unten")
+            Infotext.AppendLine("-----------------")
+            Infotext.AppendLine($"Y-Koordinate = {yUn}")
+            Infotext.Append(CStr(IIf(yUnIdx.Count = 1, "Kachelindex:", "Kachelindizes:")))
             For Each ist As Integer In yUnIdx
-                Lieltext.Append(" ")
-                Lieltext.Append(ist)
+                Infotext.Append(" ")
+                Infotext.Append(ist)
             Next
-            Lieltext.AppendLine()
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Mitte")
-            Lieltext.AppendLine("-----------------")
-            Lieltext.Append(CStr(IIf(mittig.Count = 1, "Kachelindex:", "Kachelindizes:")))
+            Infotext.AppendLine()
+            Infotext.AppendLine()
+            Infotext.AppendLine("Mitte")
+            Infotext.AppendLine("-----------------")
+            Infotext.Append(CStr(IIf(mittig.Count = 1, "Kachelindex:", "Kachelindizes:")))
             For Each ist As Integer In mittig
-                Lieltext.Append(" ")
-                Lieltext.Append(ist)
+                Infotext.Append(" ")
+                Infotext.Append(ist)
             Next
 
-            MessageBox.Show(Lieltext.ToString(), "Außen und mittig liegende Kacheln")
+            MessageBox.Show(Infotext.ToString(), "Außen und mittig liegende Kacheln")
             InfoTextBox.Content = "Außen und mittig liegende Kacheln bestimmt"
         Else
             InfoTextBox.Content = "Berechnung nicht möglich, es sind keine Kacheln vorhanden!"
@@ -2706,60 +2706,60 @@ Partial Public Class Hauptfenster
             ' lage indexes Anz directly. Anz has 25 slots, 0 to 24, and only 0 to 23 are listed.
             Anz(iArt) += 1
         Next
-        Dim Lieltext As New StringBuilder
-        Lieltext.Append("Anzahl der Kacheln pro Lage").AppendLine()
-        Lieltext.Append("---------------------------").AppendLine()
-        Lieltext.AppendLine()
-        Lieltext.AppendLine("Lage   Anzahl")
+        Dim Infotext As New StringBuilder
+        Infotext.Append("Anzahl der Kacheln pro Lage").AppendLine()
+        Infotext.Append("---------------------------").AppendLine()
+        Infotext.AppendLine()
+        Infotext.AppendLine("Lage   Anzahl")
         For i As Integer = 0 To 23
-            Lieltext.Append(i.ToString.PadLeft(5))
-            Lieltext.Append("  ")
-            Lieltext.Append(Anz(i).ToString.PadLeft(4))
-            Lieltext.AppendLine()
+            Infotext.Append(i.ToString.PadLeft(5))
+            Infotext.Append("  ")
+            Infotext.Append(Anz(i).ToString.PadLeft(4))
+            Infotext.AppendLine()
         Next
-        Lieltext.AppendLine()
-        Lieltext.Append("Anzahl gesamt = ")
-        Lieltext.Append(KachelListe.Count)
-        MessageBox.Show(Lieltext.ToString(), "Anzahl Kacheln")
+        Infotext.AppendLine()
+        Infotext.Append("Anzahl gesamt = ")
+        Infotext.Append(KachelListe.Count)
+        MessageBox.Show(Infotext.ToString(), "Anzahl Kacheln")
     End Sub
 
     Private Sub MnInfoKachelliste(sender As Object, e As RoutedEventArgs)
-        Dim Lieltext As New StringBuilder
-        Lieltext.Append("Kachelliste").AppendLine()
-        Lieltext.Append("-----------").AppendLine()
-        Lieltext.AppendLine()
+        Dim Infotext As New StringBuilder
+        Infotext.Append("Kachelliste").AppendLine()
+        Infotext.Append("-----------").AppendLine()
+        Infotext.AppendLine()
 
         For i As Integer = 0 To KachelListe.Count - 1
             Dim Kachel As Kachel = KachelListe(i)
-            Lieltext.Append("i=")
-            Lieltext.Append(i.ToString.PadLeft(2))
-            Lieltext.Append(" Lage=")
-            Lieltext.Append(Kachel.lage.ToString.PadLeft(2))
-            Lieltext.Append(" xMitte=")
-            Lieltext.Append(Kachel.xMitte.ToString(CI))
-            Lieltext.Append(" yMitte=")
-            Lieltext.Append(Kachel.yMitte.ToString(CI))
-            Lieltext.AppendLine()
+            Infotext.Append("i=")
+            Infotext.Append(i.ToString.PadLeft(2))
+            Infotext.Append(" Lage=")
+            Infotext.Append(Kachel.lage.ToString.PadLeft(2))
+            Infotext.Append(" xMitte=")
+            Infotext.Append(Kachel.xMitte.ToString(CI))
+            Infotext.Append(" yMitte=")
+            Infotext.Append(Kachel.yMitte.ToString(CI))
+            Infotext.AppendLine()
         Next
-        Lieltext.AppendLine($"KachelListe.Count = {KachelListe.Count}")
-        Lieltext.AppendLine($"Zei.Children.Count = {Zei.Children.Count}")
-        Lieltext.AppendLine($"iMarkierung = {iMarkierung}")
-        MessageBox.Show(Lieltext.ToString(), "Kachelliste")
+        Infotext.AppendLine($"KachelListe.Count = {KachelListe.Count}")
+        Infotext.AppendLine($"Zei.Children.Count = {Zei.Children.Count}")
+        Infotext.AppendLine($"iMarkierung = {iMarkierung}")
+        MessageBox.Show(Infotext.ToString(), "Kachelliste")
     End Sub
 
     Private Sub MnInfoKachel(sender As Object, e As RoutedEventArgs)
         If KachelListe.Count > 0 Then
-            Dim Lieltext As New StringBuilder
-            Lieltext.AppendLine("Daten der markierten Kachel")
-            Lieltext.AppendLine("----------------------------------")
-            Lieltext.AppendLine()
-            Lieltext.AppendLine($"Index = {iMarkierung}")
-            Lieltext.AppendLine($"Lage = {KachelListe(iMarkierung).lage}")
-            Lieltext.AppendLine($"xMitte = {KachelListe(iMarkierung).xMitte}")
-            Lieltext.AppendLine($"yMitte = {KachelListe(iMarkierung).yMitte}")
-            Lieltext.AppendLine($"Farbe = {Füllfarbfeld(KachelListe(iMarkierung).lage)}")
+            Dim Infotext As New StringBuilder
+            Infotext.AppendLine("Daten der markierten Kachel")
+            Infotext.AppendLine("----------------------------------")
+            Infotext.AppendLine()
+            Infotext.AppendLine($"Index = {iMarkierung}")
+            Infotext.AppendLine($"Lage = {KachelListe(iMarkierung).lage}")
+            Infotext.AppendLine($"xMitte = {KachelListe(iMarkierung).xMitte}")
+            Infotext.AppendLine($"yMitte = {KachelListe(iMarkierung).yMitte}")
+            Infotext.AppendLine($"Farbe = {Füllfarbfeld(KachelListe(iMarkierung).lage)}")
 
-            MessageBox.Show(Lieltext.ToString(), "Markierte Kachel")
+            MessageBox.Show(Infotext.ToString(), "Markierte Kachel")
         Else
             InfoTextBox.Content = "Anzeige nicht möglich, es sind keine Kacheln vorhanden!"
             MessageBox.Show("Es sind keine Kacheln vorhanden!", "Anzeige nicht möglich")
@@ -2768,17 +2768,17 @@ Partial Public Class Hauptfenster
 
     Private Sub MnInfoÜber(sender As Object, e As RoutedEventArgs)
         Try
-            Dim Lieltext As New StringBuilder
-            Lieltext.AppendLine("Verzeichnis: " & My.Application.Info.DirectoryPath)
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Beschreibung: " & My.Application.Info.Description)
-            Lieltext.AppendLine()
-            Lieltext.AppendLine(My.Application.Info.CompanyName)
-            Lieltext.AppendLine()
-            Lieltext.AppendLine("Version: " & My.Application.Info.Version.ToString())
-            Lieltext.AppendLine()
-            Lieltext.AppendLine(My.Application.Info.Copyright)
-            MessageBox.Show(Lieltext.ToString(), My.Application.Info.Title)
+            Dim Infotext As New StringBuilder
+            Infotext.AppendLine("Verzeichnis: " & My.Application.Info.DirectoryPath)
+            Infotext.AppendLine()
+            Infotext.AppendLine("Beschreibung: " & My.Application.Info.Description)
+            Infotext.AppendLine()
+            Infotext.AppendLine(My.Application.Info.CompanyName)
+            Infotext.AppendLine()
+            Infotext.AppendLine("Version: " & My.Application.Info.Version.ToString())
+            Infotext.AppendLine()
+            Infotext.AppendLine(My.Application.Info.Copyright)
+            MessageBox.Show(Infotext.ToString(), My.Application.Info.Title)
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, CStr(Me.Content), MessageBoxButton.OK, MessageBoxImage.Information)
