@@ -232,6 +232,20 @@ Partial Public Class Hauptfenster
         Leinwand.Children.Add(ZKachel)        'Vieleckpaar hinzufügen
     End Sub
 
+    ''' <summary>Alle Kacheln der Kachelliste neu einzeichnen, Markierung und Magnet ausschalten</summary>
+    Private Sub KachellisteNeuZeichnen()
+        ' The children are rebuilt in list order, so each polygon sits at the index of its
+        ' KachelListe entry. The marker index returns to 0.
+        Zei.Children.Clear()          'Kachel-Elemente löschen
+        For i As Integer = 0 To KachelListe.Count - 1
+            Dim Kache As Kachel = KachelListe(i)
+            KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
+        Next
+        iMarkierung = 0              'Index zurücksetzen
+        ToggleButtonMarkierung.IsChecked = False
+        ToggleButtonMagnet.IsChecked = False
+    End Sub
+
     '---------------------------------------------------
     '  Bildgrenzen berechnen
     '---------------------------------------------------
@@ -1499,33 +1513,17 @@ Partial Public Class Hauptfenster
                 Throw New Exception("Die KachelListe enthält keine Kacheln!")
             End If
 
-            ' The children are rebuilt from the list so their order matches KachelListe.
-            Zei.Children.Clear()          'Kachel-Elemente löschen
-            For i As Integer = 0 To KachelListe.Count - 1
-                Dim Kache As Kachel = KachelListe(i)
-                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
-            Next
-
-            ' Indices from before the load no longer apply, so the marker index returns to 0 and
-            ' marking and magnet are switched off.
-            iMarkierung = 0              'Index zurücksetzen
-            ToggleButtonMarkierung.IsChecked = False
-            ToggleButtonMagnet.IsChecked = False
+            ' The children are rebuilt from the list so their order matches KachelListe. Indices
+            ' from before the load no longer apply, so marking and magnet are switched off.
+            KachellisteNeuZeichnen()
             MnZoomAlles(Nothing, Nothing)
             MessageBox.Show(String.Format("{0} Kacheln geladen!", iKachelListe), "Datei Öffnen")
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
             ' Tiles read before the error stay in KachelListe, as in MnEinfügenCSV. The canvas is
-            ' rebuilt from the list and the marker index returns to 0, so both agree again.
-            Zei.Children.Clear()          'Kachel-Elemente löschen
-            For i As Integer = 0 To KachelListe.Count - 1
-                Dim Kache As Kachel = KachelListe(i)
-                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
-            Next
-            iMarkierung = 0              'Index zurücksetzen
-            ToggleButtonMarkierung.IsChecked = False
-            ToggleButtonMagnet.IsChecked = False
+            ' rebuilt from the list, so both agree again.
+            KachellisteNeuZeichnen()
         End Try
 
     End Sub
@@ -1778,30 +1776,15 @@ Partial Public Class Hauptfenster
                 Throw New Exception("Die KachelListe enthält keine Kacheln!")
             End If
 
-            Zei.Children.Clear()          'Kachel-Elemente löschen
-            For i As Integer = 0 To KachelListe.Count - 1
-                Dim Kache As Kachel = KachelListe(i)
-                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
-            Next
-
-            iMarkierung = 0              'Index zurücksetzen
-            ToggleButtonMarkierung.IsChecked = False
-            ToggleButtonMagnet.IsChecked = False
+            KachellisteNeuZeichnen()
             MnZoomAlles(Nothing, Nothing)
             MessageBox.Show(String.Format("{0} Kacheln eingefügt!", iKachelListe), "XML einfügen")
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
             ' Tiles read before the error stay in KachelListe, as in MnEinfügenCSV. The canvas is
-            ' rebuilt from the list and the marker index returns to 0, so both agree again.
-            Zei.Children.Clear()          'Kachel-Elemente löschen
-            For i As Integer = 0 To KachelListe.Count - 1
-                Dim Kache As Kachel = KachelListe(i)
-                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
-            Next
-            iMarkierung = 0              'Index zurücksetzen
-            ToggleButtonMarkierung.IsChecked = False
-            ToggleButtonMagnet.IsChecked = False
+            ' rebuilt from the list, so both agree again.
+            KachellisteNeuZeichnen()
         End Try
 
     End Sub
@@ -1874,14 +1857,7 @@ Partial Public Class Hauptfenster
         Finally
             ' Runs after success and after an error; lines read before a failing one stay in
             ' KachelListe. Only a file read without error gets the success message.
-            Zei.Children.Clear()          'Kachel-Elemente löschen
-            For i As Integer = 0 To KachelListe.Count - 1
-                Dim Kache As Kachel = KachelListe(i)
-                KachelZeichnen(Kache.lage, Kache.xMitte, Kache.yMitte, Zei)
-            Next
-            iMarkierung = 0              'Index zurücksetzen
-            ToggleButtonMarkierung.IsChecked = False
-            ToggleButtonMagnet.IsChecked = False
+            KachellisteNeuZeichnen()
             MnZoomAlles(Nothing, Nothing)
             If Not Fehler Then MessageBox.Show(String.Format("{0} Kacheln eingefügt!", iZeile), "CSV einfügen")
         End Try
